@@ -1,0 +1,56 @@
+using System.Threading;
+
+namespace WindowsMobile
+{
+    public class PowerDevice
+    {
+        private enum POWER{
+            Reboot =0x01,
+            PowerOFF =0x02
+        };
+
+        public void Reboot()
+        {
+            // A separate thread keeps a silent device from blocking the caller.
+            Thread thread = new Thread(new ParameterizedThreadStart(SetPower));
+            thread.Start(PowerDevice.POWER.Reboot);
+        }
+
+        public void PowerOFF()
+        {
+            Thread thread = new Thread(new ParameterizedThreadStart(SetPower));
+            thread.Start(PowerDevice.POWER.PowerOFF);
+        }
+
+        private void SetPower(object obj)
+        {
+            PowerDevice.POWER power = (PowerDevice.POWER)obj;
+            // Started before the command so that a call still blocked after 1000 ms triggers a
+            // shutdown of the device connection.
+            System.Timers.Timer time = new System.Timers.Timer(1000.0);
+            time.Elapsed+=new System.Timers.ElapsedEventHandler(time_Elapsed);
+            time.Start();
+
+            switch (power)
+            {
+                case PowerDevice.POWER.Reboot:
+                    Device.Instance.Command.Invoke(Function.Reboot, null);
+                    break;
+                case PowerDevice.POWER.PowerOFF:
+                    Device.Instance.Command.Invoke(Function.PowerOFF, null);
+                    break;
+            }
+
+            time.Stop();
+        }
+
+        private void time_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
+        {
+            System.Timers.Timer time = sender as System.Timers.Timer;
+            // Timers repeat by default, so stopping here keeps Shutdown from running again every
+            // second.
+            time.Stop();
+            Device.Instance.Shutdown();
+        }
+    }
+}
