@@ -1,0 +1,9 @@
+namespace MobileBaseLib
+{
+    /// <summary>
+    /// The content type that a WMProgressCallBack call concerns.
+    /// </summary>
+    public enum ContentSyncType
+    {
+    }
+}
