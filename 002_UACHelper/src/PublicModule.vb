@@ -23,9 +23,8 @@ Module PublicModule
 		If My.Computer.FileSystem.FileExists(appPath) = True Then
 			Try
 				Dim appCompatFlags As RegistryKey
-				' OpenSubKey returns Nothing if Layers is missing; the exception is swallowed and
-				' nothing is written.
-				appCompatFlags = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
+				' CreateSubKey opens Layers for writing, or creates it when no flag was ever set.
+				appCompatFlags = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers")
 				appCompatFlags.SetValue(appPath, "RUNASADMIN")
 			Catch ex As Exception
 

@@ -9,13 +9,10 @@ Public Class PublicModuleTests
 	Private ReadOnly folder As String = Path.Combine(root, "app")
 	Private createdKey As String
 
+	' Remembers the highest key below Software that does not exist yet, so that Dispose removes it; Mono's
+	' registry keeps Software itself, as Windows does.
 	Public Sub New()
 		Directory.CreateDirectory(folder)
-	End Sub
-
-	' Makes the Layers key, remembering the highest key below Software that did not exist so that Dispose
-	' removes it; Mono's registry keeps Software itself, as Windows does.
-	Private Function CreateLayers() As RegistryKey
 		Dim parts = LayersPath.Split("\"c)
 		For i = 2 To parts.Length
 			Dim key = String.Join("\", parts, 0, i)
@@ -24,6 +21,9 @@ Public Class PublicModuleTests
 				Exit For
 			End If
 		Next
+	End Sub
+
+	Private Function CreateLayers() As RegistryKey
 		Return Registry.CurrentUser.CreateSubKey(LayersPath)
 	End Function
 
@@ -37,7 +37,7 @@ Public Class PublicModuleTests
 	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
-		If createdKey IsNot Nothing Then Registry.CurrentUser.DeleteSubKeyTree(createdKey)
+		If createdKey IsNot Nothing Then Registry.CurrentUser.DeleteSubKeyTree(createdKey, False)
 		Directory.Delete(root, True)
 	End Sub
 
@@ -53,10 +53,13 @@ Public Class PublicModuleTests
 	End Sub
 
 	<Fact>
-	Public Sub SetRunAsAdminWithoutLayersKeyWritesNothing()
+	Public Sub SetRunAsAdminWithoutLayersKeyCreatesItAndMarksTheFile()
 		Assert.Null(Registry.CurrentUser.OpenSubKey(LayersPath))
-		Invoke("SetRunAsAdmin", NewFile(Path.Combine(folder, "Launcher.exe")))
-		Assert.Null(Registry.CurrentUser.OpenSubKey(LayersPath))
+		Dim app = NewFile(Path.Combine(folder, "Launcher.exe"))
+		Invoke("SetRunAsAdmin", app)
+		Using layers = Registry.CurrentUser.OpenSubKey(LayersPath)
+			Assert.Equal("RUNASADMIN", layers.GetValue(app))
+		End Using
 	End Sub
 
 	<Fact>
