@@ -153,9 +153,11 @@ namespace WindowsMobile
             {
                 if(item.Key.ToLower() == "version")
                 {
-                    strVer = UnicodeEncoding.Unicode.GetString(item.Value.ValueData).Trim();
+                    // The string data may end in its null terminator, and the version is read the
+                    // same way on every machine, whatever its decimal separator.
+                    strVer = UnicodeEncoding.Unicode.GetString(item.Value.ValueData).TrimEnd('\0').Trim();
                     if (!string.IsNullOrEmpty(strVer))
-                        return Convert.ToDouble(strVer);
+                        return Convert.ToDouble(strVer, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
             // Gives 0 when the key has no non-empty "version" value. The match on the name ignores
@@ -290,9 +292,10 @@ namespace WindowsMobile
                 FileHelper dbFile = new FileHelper();
                 if (!dbFile.CopyFromDevice( strDatabaseName, tempFileName))
                     return returnStr;
+                SQLiteConnection conn = null;
                 try
                 {
-                    SQLiteConnection conn = SQLiteClass.GetSQLiteConnection(string.Format("Data Source={0};", tempFileName));
+                    conn = SQLiteClass.GetSQLiteConnection(string.Format("Data Source={0};", tempFileName));
                     if (conn.State != System.Data.ConnectionState.Open)
                         conn.Open();
 
@@ -309,7 +312,9 @@ namespace WindowsMobile
                             cmd.Parameters.AddWithValue("@FileName", item.FileFullPath);
                             cmd.Parameters.AddWithValue("@ChapterIndex", item.Chapter);
                             cmd.Parameters.AddWithValue("@Offset", item.Offset);
-                            cmd.Parameters.AddWithValue("@MarkCount", item.bookMarkList.Count);
+                            // The comment line that BookMarkToString writes counts as a mark, as
+                            // GetBookMark expects.
+                            cmd.Parameters.AddWithValue("@MarkCount", item.bookMarkList.Count + (string.IsNullOrEmpty(item.Comment) ? 0 : 1));
                             cmd.Parameters.AddWithValue("@BookMark", strBookmark);
                             // The time is written as sortable text, for example 2010-03-05
                             // 14:07:09.
@@ -322,10 +327,17 @@ namespace WindowsMobile
                     conn.Close();
                     if (FileDevice.Exists(strDatabaseName))
                         FileDevice.Delete(strDatabaseName);
-                    dbFile.CopyToDevice( tempFileName, strDatabaseName);
+                    // The device copy is already deleted, so a failed copy back is an error; the
+                    // edited database is still in the temp file.
+                    if (!dbFile.CopyToDevice( tempFileName, strDatabaseName))
+                        throw new IOException("The reading history could not be copied back to the device. It is kept in " + tempFileName);
                 }
                 catch 
                 {
+                    // The temp file is released, and the error reaches the caller.
+                    if (conn != null)
+                        conn.Close();
+                    throw;
                 }
 
             }
@@ -494,10 +506,13 @@ namespace WindowsMobile
                         return itemList;
                     foreach (System.Data.DataRow dr in table.Rows)
                     {
+                        // Rows deleted from the read history stay in the table, flagged.
+                        if (Convert.ToInt32(dr["IsDelFromReadHistory"]) != 0)
+                            continue;
                         ReaderHistoryItem item = new ReaderHistoryItem();
                         item.FileFullPath = dr["FileName"].ToString();
-                        // A null or non-numeric column makes Convert throw. The catch then returns
-                        // only the items already added.
+                        // A null or non-numeric column makes Convert throw. The catch passes the
+                        // error on rather than return a partial list.
                         item.Offset = Convert.ToInt32(dr["OffSet"]);
                         item.Chapter = Convert.ToInt32(dr["ChapterIndex"]);
                         item.DateTime = Convert.ToDateTime(dr["LastReadTime"]);
@@ -508,6 +523,7 @@ namespace WindowsMobile
                 }
                 catch 
                 {
+                    throw;
                 }
             }
             return itemList;
