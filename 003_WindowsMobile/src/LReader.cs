@@ -19,7 +19,7 @@ namespace WindowsMobile
             // sends 1 on the same function. The field order per mark must match what the device
             // reads.
             ByteWriter wBuf = new ByteWriter();
-            wBuf.Write((int)2);
+            wBuf.Write(2);
             // The count goes before the marks, so the device knows how many records to read.
             wBuf.Write(addList.Count);
             for (int i = 0; i < addList.Count; i++)
@@ -69,7 +69,7 @@ namespace WindowsMobile
             ByteWriter wBuf = new ByteWriter();
             // No record count follows the operation code, so the device reads records until the
             // buffer ends.
-            wBuf.Write((int)1);
+            wBuf.Write(1);
             foreach (ReaderHistoryItem item in addList)
             {
                 wBuf.Write(item.FileFullPath);
@@ -300,7 +300,6 @@ namespace WindowsMobile
                         conn.Open();
 
                     string strBookmark, strSql;
-                    int i;
                     foreach (ReaderHistoryItem item in addList)
                     {
                         strBookmark = BookMarkToString(item);
@@ -319,7 +318,7 @@ namespace WindowsMobile
                             // The time is written as sortable text, for example 2010-03-05
                             // 14:07:09.
                             cmd.Parameters.AddWithValue("@LastReadTime", item.DateTime.ToString("yyyy-MM-dd HH:mm:ss"));
-                            i = cmd.ExecuteNonQuery();
+                            cmd.ExecuteNonQuery();
                         }
                     }
                     // The connection is closed before the copy back, so the temp file is no longer
@@ -354,14 +353,12 @@ namespace WindowsMobile
             System.Text.StringBuilder strB = new System.Text.StringBuilder();
             if (!string.IsNullOrEmpty(item.Comment))
             {
-                string tempStr = string.Empty;
                 // Line breaks inside the text are escaped as "\t\n\r\t", so they cannot split a
                 // record. GetBookMark reverses this.
                 string strNew = item.Comment.Replace("\r\n", "\t\n\r\t");
                 // The comment is stored as a pseudo-mark with the prefix "0X0 0 " on the first
                 // line. This line counts toward MarkCount.
-                tempStr = string.Format("0X0 0 {0}\r\n", strNew);
-                strB.Append(tempStr);
+                strB.Append(string.Format("0X0 0 {0}\r\n", strNew));
             }
 
             for (int i = 0; i < item.bookMarkList.Count; i++)
