@@ -392,11 +392,11 @@ namespace WindowsMobile
             // why the comment starts at index 6.
             if (bookMarkInfo.StartsWith("0X0 0 ") || bookMarkInfo.StartsWith("OXO 0 "))
             {
-                int sepatorIndex = bookMarkInfo.IndexOf("\r\n", 0);
-                item.Comment = bookMarkInfo.Substring(6, sepatorIndex - 6);
+                int separatorIndex = bookMarkInfo.IndexOf("\r\n", 0);
+                item.Comment = bookMarkInfo.Substring(6, separatorIndex - 6);
                 item.Comment = item.Comment.Replace("\t\n\r\t", "\r\n");
                 int len = bookMarkInfo.Length;
-                bookMarkInfo = bookMarkInfo.Substring(sepatorIndex + 2, len - sepatorIndex - 2);
+                bookMarkInfo = bookMarkInfo.Substring(separatorIndex + 2, len - separatorIndex - 2);
                 // The comment line was counted in MarkCount, so one fewer real mark remains.
                 markCount--;
                 //如果ChapterIndex=-2 OffSet=一个带评语的空信息，只保存了评语。则将当前文件的评语信息，
@@ -413,58 +413,58 @@ namespace WindowsMobile
             int nPos = 0;
             for (int i = 0; i < markCount; i++)
             {
-                string a = string.Empty;
-                string b = string.Empty;
-                string c = string.Empty;
+                string offset = string.Empty;
+                string markName = string.Empty;
+                string chapter = string.Empty;
                 int n = bookMarkInfo.IndexOf(" ", nPos);
                 if (n >= 0)
                 {
-                    a = bookMarkInfo.Substring(nPos, n - nPos);
+                    offset = bookMarkInfo.Substring(nPos, n - nPos);
                     nPos = n + 1;
                 }
                 n = bookMarkInfo.IndexOf(" ", nPos);
                 if (n >= 0)
                 {
-                    c = a;
-                    a = bookMarkInfo.Substring(nPos, n - nPos);
-                    char[] bs = a.ToCharArray();
-                    bool boo = true;
-                    for (int t = 0; t < bs.Length; t++)
+                    chapter = offset;
+                    offset = bookMarkInfo.Substring(nPos, n - nPos);
+                    char[] chars = offset.ToCharArray();
+                    bool isNumber = true;
+                    for (int t = 0; t < chars.Length; t++)
                     {
                         // The second token counts as a number only if every character is an ASCII
                         // digit 0 to 9. Otherwise it is part of the name.
-                        if (bs[t] < 0x30 || bs[t] > 0x39)
+                        if (chars[t] < 0x30 || chars[t] > 0x39)
                         {
-                            boo = false;
+                            isNumber = false;
                             break;
                         }
                     }
-                    if (boo)
+                    if (isNumber)
                     {
                         nPos = n + 1;
                     }
                     else
                     {
-                        a = c;
-                        c = "-1";
+                        offset = chapter;
+                        chapter = "-1";
                     }
                 }
                 else
-                    c = "-1";
+                    chapter = "-1";
                 n = bookMarkInfo.IndexOf("\r\n", nPos);
                 if (n >= 0)
                 {
-                    b = bookMarkInfo.Substring(nPos, n - nPos).Replace("\t\n\r\t", "\r\n");
+                    markName = bookMarkInfo.Substring(nPos, n - nPos).Replace("\t\n\r\t", "\r\n");
                     nPos = n + 2;
                 }
                 // A line without an offset or without a name produces no mark, but it still uses
                 // up one of markCount.
-                if (a.Length > 0 && b.Length > 0)
+                if (offset.Length > 0 && markName.Length > 0)
                 {
                     BookMark mark = new BookMark();
-                    mark.Chapter = Convert.ToInt32(c);
-                    mark.Offset = Convert.ToInt32(a);
-                    mark.MarkName = b;
+                    mark.Chapter = Convert.ToInt32(chapter);
+                    mark.Offset = Convert.ToInt32(offset);
+                    mark.MarkName = markName;
                     item.bookMarkList.Add(mark);
                 }
 
