@@ -27,9 +27,9 @@ namespace WindowsMobile
             PowerDevice.POWER power = (PowerDevice.POWER)obj;
             // Started before the command so that a call still blocked after 1000 ms triggers a
             // shutdown of the device connection.
-            System.Timers.Timer time = new System.Timers.Timer(1000.0);
-            time.Elapsed+=new System.Timers.ElapsedEventHandler(time_Elapsed);
-            time.Start();
+            System.Timers.Timer timer = new System.Timers.Timer(1000.0);
+            timer.Elapsed+=new System.Timers.ElapsedEventHandler(timer_Elapsed);
+            timer.Start();
 
             switch (power)
             {
@@ -41,15 +41,15 @@ namespace WindowsMobile
                     break;
             }
 
-            time.Stop();
+            timer.Stop();
         }
 
-        private void time_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
+        private void timer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
-            System.Timers.Timer time = sender as System.Timers.Timer;
+            System.Timers.Timer timer = sender as System.Timers.Timer;
             // Timers repeat by default, so stopping here keeps Shutdown from running again every
             // second.
-            time.Stop();
+            timer.Stop();
             Device.Instance.Shutdown();
         }
     }
