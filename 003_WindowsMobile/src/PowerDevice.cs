@@ -13,18 +13,18 @@ namespace WindowsMobile
         {
             // A separate thread keeps a silent device from blocking the caller.
             Thread thread = new Thread(new ParameterizedThreadStart(SetPower));
-            thread.Start(PowerDevice.POWER.Reboot);
+            thread.Start(POWER.Reboot);
         }
 
         public void PowerOFF()
         {
             Thread thread = new Thread(new ParameterizedThreadStart(SetPower));
-            thread.Start(PowerDevice.POWER.PowerOFF);
+            thread.Start(POWER.PowerOFF);
         }
 
         private void SetPower(object obj)
         {
-            PowerDevice.POWER power = (PowerDevice.POWER)obj;
+            POWER power = (POWER)obj;
             // Started before the command so that a call still blocked after 1000 ms triggers a
             // shutdown of the device connection.
             System.Timers.Timer timer = new System.Timers.Timer(1000.0);
@@ -33,10 +33,10 @@ namespace WindowsMobile
 
             switch (power)
             {
-                case PowerDevice.POWER.Reboot:
+                case POWER.Reboot:
                     Device.Instance.Command.Invoke(Function.Reboot, null);
                     break;
-                case PowerDevice.POWER.PowerOFF:
+                case POWER.PowerOFF:
                     Device.Instance.Command.Invoke(Function.PowerOFF, null);
                     break;
             }
